@@ -135,7 +135,7 @@ Partial Public Class Controller
         userSession = AppUserdataToVb6Data(appUserData, settingsPathMaster, settingsPath, IsTerminalServer)
         startupObj.StartForNxAndSql2(pSvrCode, userSession)
 
-        mClientLogic = startupObj.ClientLogic
+        ClientLogic = startupObj.ClientLogic
         mClientLogic.ShowDebugMsgBoxes = True
         mClientLogic.DeltaEngine.SetNxEngine(nxEngine)
 
@@ -186,7 +186,7 @@ Partial Public Class Controller
         userSession = AppUserdataToVb6Data(appUserData, settingsPathMaster, settingsPath, False)
         startupObj.StartForNxAndSql2(pSvrCode, userSession)
 
-        mClientLogic = startupObj.ClientLogic
+        ClientLogic = startupObj.ClientLogic
         mClientLogic.ShowDebugMsgBoxes = True
         mClientLogic.DeltaEngine.SetSqlEngine(sqlEngine)
         Dim settings As DeltaDB8.DataSet = ClientLogic.DeltaEngine.GetDataSet("SELECT * FROM sysSettings ORDER BY WriteTime")
