@@ -1,4 +1,4 @@
-Public Class ControllerTests
+Partial Public Class ControllerTests
     Implements IDisposable
 
     Private ReadOnly Db As New TestDatabase()
