@@ -139,9 +139,7 @@ namespace WelraRix.RFIDCheckin
 
             if (allCodes.EndsWith(seperator))
             {
-                // TrimEnd removes any of the separator's characters, not the whole string, so a
-                // code that ends with one of those characters is cut short too.
-                allCodes = allCodes.TrimEnd(seperator.ToCharArray());
+                allCodes = allCodes.Substring(0, allCodes.Length - seperator.Length);
             }
             return allCodes;
         }

@@ -175,7 +175,7 @@ namespace WelraRix.RFIDCheckin
 
 
         /// <summary>
-        /// Reads the first NDEF record as an ASCII string. A tag with no records still returns
+        /// Reads the first NDEF record as a UTF-8 string. A tag with no records still returns
         /// true, with an empty tagData.
         /// </summary>
         private bool ReadData(Device device, TagInformation tagInfo, out string tagData, out string errMsg)
@@ -198,7 +198,7 @@ namespace WelraRix.RFIDCheckin
                         // The catch below turns that into a read failure.
                         var asset = (NdefMimeRecord)msg.NdefRecords[0];
                         var bytes = asset.Payload;
-                        tagData = ASCIIEncoding.ASCII.GetString(bytes);
+                        tagData = Encoding.UTF8.GetString(bytes);
                     }
                     else
                     {
@@ -547,9 +547,8 @@ namespace WelraRix.RFIDCheckin
                     if (ndef.CanFormat && !tag.Formatted)
                         ndef.Format();
 
-                    // The JSON is written as ASCII, so non-ASCII characters in names become '?'
-                    // and the read-back comparison then fails.
-                    byte[] bytes = ASCIIEncoding.ASCII.GetBytes(tagJsonData);
+                    // The JSON is written as UTF-8, as ReadData reads it, so names keep their accents.
+                    byte[] bytes = Encoding.UTF8.GetBytes(tagJsonData);
 
                     var extRecord = new NdefMimeRecord("application/json", bytes);
                     var message = new NdefMessage(new NdefRecord[] { extRecord });

@@ -43,6 +43,9 @@ namespace WelraRix.RFIDCheckin.Tests
             Assert.True(checkin.AddMedicalCode("ASTHMA"));
             Assert.Equal(2, checkin.NumberMedicalConditions());
             Assert.Equal("none, ASTHMA", checkin.MedicalCodeList(", "));
+            // Only the trailing separator goes, not a code's own last characters.
+            checkin.AddMedicalCode("NUTS,");
+            Assert.Equal("none, ASTHMA, NUTS,", checkin.MedicalCodeList(", "));
             Assert.Equal("", new RFIDCheckinObj().MedicalCodeList("|"));
         }
 

@@ -48,7 +48,7 @@ namespace WelraRix.RFIDCheckin.Tests
 
         private static RFIDCheckinObj Checkin()
         {
-            var checkin = new RFIDCheckinObj { CustomerID = 42, FirstName = "Ana", LastName = "Lopez", CountryCode = "ES" };
+            var checkin = new RFIDCheckinObj { CustomerID = 42, FirstName = "José", LastName = "Núñez", CountryCode = "ES" };
             checkin.AddMedicalCode("NONE");
             checkin.AddBooking(9, "CHK-9", new DateTime(2024, 5, 1, 9, 30, 0), out _);
             return checkin;
