@@ -164,7 +164,7 @@ namespace WelraRix.RFIDCheckin
                 sb.AppendFormat("{0}Customer ID{1}{2}{3}{4}", "<i><size=20>", ":<nbsp></size></i><b><size=25>", "<b><size=25>", CustomerID, "</size></b>").AppendLine();
 
                 // This count covers every booking stored on the band.
-                sb.AppendFormat("<b>{0}<b><nbsp>{1}bookings checked-in for today{2}", BookingDetails.Count, "<i><size=20>", ":<nbsp></size></i><b><size=25>").AppendLine();
+                sb.AppendFormat("<b>{0}</b><nbsp>{1}bookings checked-in for today{2}", BookingDetails.Count, "<i><size=20>", ":<nbsp></size></i><b><size=25>").AppendLine();
                 // ProductTime is a time-of-day string, so ordering is by string, which matches
                 // chronological order for the "hh:mm:ss" form.
                 foreach (var bookDetail in BookingDetails.OrderBy(p => p.ProductTime))

@@ -58,7 +58,7 @@ namespace WelraRix.RFIDCheckin.Tests
             var text = checkin.HumanReadableFormat;
             Assert.DoesNotContain(Environment.NewLine, text);
             Assert.Contains("ASTHMA|DIABETES", text);
-            Assert.Contains("<b>2<b>", text);
+            Assert.Contains("<b>2</b>", text);
             Assert.True(text.IndexOf("EARLY-2") < text.IndexOf("LATE-1"));
             Assert.True(text.IndexOf("09:30:00") < text.IndexOf("14:00:00"));
         }

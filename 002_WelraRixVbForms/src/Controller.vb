@@ -81,11 +81,11 @@ Partial Public Class Controller
                             "Sum(TourBookDetail.Units) AS SumOfUnits, Sum(TourBookDetail.AmountInc) AS SumOfAmountInc FROM (TourHeader INNER JOIN " &
                             "((TourBooking INNER JOIN Product ON TourBooking.gkProdCode = Product.gkProdCode)  INNER JOIN TourBookDetail ON " &
                             "TourBooking.TourBookID = TourBookDetail.TourBookID) ON TourHeader.TourHeaderID = TourBooking.TourHeaderID)  INNER JOIN Account ON " &
-                            "TourHeader.AccountCodeAgent = Account.AccountCode WHERE(((TourBooking.StartDateTime) > #1/1/2010# And (TourBooking.StartDateTime) < #1/10/2010#)) GROUP BY " &
+                            "TourHeader.AccountCodeAgent = Account.AccountCode WHERE(((TourBooking.StartDateTime) > @p0 And (TourBooking.StartDateTime) < @p1)) GROUP BY " &
                             "Product.ProdSvrCode, Product.GroupType1, Account.AccountName, Account.AccountGroup, Product.ProdName, " &
                             "TourBookDetail.OptionName;"
 
-        bookings = General.GetQueryAsDataset(ClientLogic, sql)
+        bookings = General.GetQueryAsDataset(ClientLogic, sql, pStartDate, pEndDate)
 
         Do Until bookings.EOF
             Dim bookingItem As New BookingItem
@@ -382,57 +382,58 @@ Partial Public Class Controller
         End If
 
         RetrievingMessagingUsers = True
+        Try
+            Dim sqlQry As String
+            Dim lastLogOffDt As Date
+            Dim lastLogOnDt As Date
 
-        Dim sqlQry As String
-        Dim lastLogOffDt As Date
-        Dim lastLogOnDt As Date
+            Dim svrCode As String = ClientLogic.UserSession.oServerCode
 
-        Dim svrCode As String = ClientLogic.UserSession.oServerCode
+            If ClientLogic.DeltaEngine.NonLegacyConnection Then
+                sqlQry = "SELECT sysUser.UserCode, sysUser.PublicName," & _
+                        "Max(sysLogonHistory.LogOffTime) as LastLogOffTime, MAX(sysLogonHistory.LogonTime) as LastLoginTime " & _
+                        " FROM sysUser INNER JOIN sysLogonHistory ON sysUser.sysUserID = sysLogonHistory.UserID " & _
+                        " WHERE  sysLogonHistory.LogonTime > CONVERT(DATETIME,'" & Date.Now.Date.AddDays(-14).ToString("yyyy/M/d") & "', 102) AND ErrorDescription = '.' " & _
+                        " AND sysUser.logonName NOT IN('Startup', 'fitweb','ibisweb') " & _
+                        " GROUP BY sysUser.UserCode, sysUser.PublicName;"
 
-        If ClientLogic.DeltaEngine.NonLegacyConnection Then
-            sqlQry = "SELECT sysUser.UserCode, sysUser.PublicName," & _
-                    "Max(sysLogonHistory.LogOffTime) as LastLogOffTime, MAX(sysLogonHistory.LogonTime) as LastLoginTime " & _
-                    " FROM sysUser INNER JOIN sysLogonHistory ON sysUser.sysUserID = sysLogonHistory.UserID " & _
-                    " WHERE  sysLogonHistory.LogonTime > CONVERT(DATETIME,'" & Date.Now.Date.AddDays(-14).ToString("yyyy/M/d") & "', 102) AND ErrorDescription = '.' " & _
-                    " AND sysUser.logonName NOT IN('Startup', 'fitweb','ibisweb') " & _
-                    " GROUP BY sysUser.UserCode, sysUser.PublicName;"
-
-        Else
-            sqlQry = "SELECT sysUser.UserCode, sysUser.PublicName," & _
-                    "Max(sysLogonHistory.LogOffTime) as LastLogOffTime, MAX(sysLogonHistory.LogonTime) as LastLoginTime " & _
-                    " FROM sysUser INNER JOIN sysLogonHistory ON sysUser.sysUserID = sysLogonHistory.UserID " & _
-                    " WHERE  sysLogonHistory.LogonTime > #" & Date.Now.Date.AddDays(-14).ToString("yyyy/M/d") & "# AND ErrorDescription = '.' " & _
-                    " AND sysUser.logonName NOT IN('Startup', 'fitweb','ibisweb') " & _
-                    " GROUP BY sysUser.UserCode, sysUser.PublicName;"
-        End If
-
-        usersData = General.GetQueryAsDataset(ClientLogic, sqlQry)
-
-        Do Until usersData.EOF
-            Dim messagingUser As New MessagingUser()
-            If Not Date.TryParse(usersData.Field("LastLogOffTime").ToString(), lastLogOffDt) Then
-                lastLogOffDt = DateTime.Today.AddDays(-1)
-            End If
-            lastLogOnDt = CType(usersData.Field("LastLoginTime"), DateTime)
-            messagingUser.SvrCode = svrCode
-            messagingUser.SvrName = svrCode
-            messagingUser.UserCode = CStr(usersData.Field("UserCode"))
-            messagingUser.UserName = CStr(usersData.Field("PublicName"))
-            If lastLogOnDt.Date = Date.Now.Date Then
-                If lastLogOffDt >= lastLogOnDt Then
-                    messagingUser.IsOnline = False
-                Else
-                    messagingUser.IsOnline = True
-                End If
             Else
-                messagingUser.IsOnline = False
+                sqlQry = "SELECT sysUser.UserCode, sysUser.PublicName," & _
+                        "Max(sysLogonHistory.LogOffTime) as LastLogOffTime, MAX(sysLogonHistory.LogonTime) as LastLoginTime " & _
+                        " FROM sysUser INNER JOIN sysLogonHistory ON sysUser.sysUserID = sysLogonHistory.UserID " & _
+                        " WHERE  sysLogonHistory.LogonTime > #" & Date.Now.Date.AddDays(-14).ToString("yyyy/M/d") & "# AND ErrorDescription = '.' " & _
+                        " AND sysUser.logonName NOT IN('Startup', 'fitweb','ibisweb') " & _
+                        " GROUP BY sysUser.UserCode, sysUser.PublicName;"
             End If
 
-            messagingUsersList.Add(messagingUser)
-            usersData.MoveNext()
-        Loop
+            usersData = General.GetQueryAsDataset(ClientLogic, sqlQry)
 
-        RetrievingMessagingUsers = False
+            Do Until usersData.EOF
+                Dim messagingUser As New MessagingUser()
+                If Not Date.TryParse(usersData.Field("LastLogOffTime").ToString(), lastLogOffDt) Then
+                    lastLogOffDt = DateTime.Today.AddDays(-1)
+                End If
+                lastLogOnDt = CType(usersData.Field("LastLoginTime"), DateTime)
+                messagingUser.SvrCode = svrCode
+                messagingUser.SvrName = svrCode
+                messagingUser.UserCode = CStr(usersData.Field("UserCode"))
+                messagingUser.UserName = CStr(usersData.Field("PublicName"))
+                If lastLogOnDt.Date = Date.Now.Date Then
+                    If lastLogOffDt >= lastLogOnDt Then
+                        messagingUser.IsOnline = False
+                    Else
+                        messagingUser.IsOnline = True
+                    End If
+                Else
+                    messagingUser.IsOnline = False
+                End If
+
+                messagingUsersList.Add(messagingUser)
+                usersData.MoveNext()
+            Loop
+        Finally
+            RetrievingMessagingUsers = False
+        End Try
         Return messagingUsersList
     End Function
 

@@ -123,7 +123,7 @@ Partial Public Class ControllerTests
     <Fact>
     Public Sub GetBookItemsSumsTheOptionsOfEachProductAndAgent()
         LogonInitialise()
-        Dim items As List(Of BookingItem) = Ctl.GetBookItems(Date.Today, Date.Today).OrderBy(Function(item) item.ItemName).ToList()
+        Dim items As List(Of BookingItem) = Ctl.GetBookItems(#1/1/2010#, #1/10/2010#).OrderBy(Function(item) item.ItemName).ToList()
         Assert.Equal({"Adult", "Child"}, items.Select(Function(item) item.ItemName))
         Assert.Equal(3, items(0).Units)
         Assert.Equal(150.5D, items(0).GrossValue)
@@ -132,6 +132,7 @@ Partial Public Class ControllerTests
         Assert.Equal("Water", items(0).ProductGroup)
         Assert.Equal("Agent One", items(0).Agent)
         Assert.Equal("Agents", items(0).AgentGroup)
+        Assert.Equal(4, Ctl.GetBookItems(#1/20/2010#, #2/10/2010#).Single().Units)
     End Sub
 
     <Fact>
