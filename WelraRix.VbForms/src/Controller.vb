@@ -104,7 +104,6 @@ Partial Public Class Controller
     End Function
 
     Private Function AppUserdataToVb6Data(ByVal appUserData As UserSessionData, ByVal settingsPathMaster As String, ByVal settingsPath As String, ByVal isTerminalServer As Boolean) As NxForms.UserSession
-        Dim userSessionTmp As New NxForms.UserSession
         Dim userSession As New NxForms.UserSession
         userSession.oOrganisationName = appUserData.CompanyName
         userSession.oAccountCode = ""
@@ -130,7 +129,7 @@ Partial Public Class Controller
 
     Public Function LogonInitialiseNx(ByVal pParentForm As Form, ByVal pSvrCode As String, nxEngine As NxEngine, appUserData As UserSessionData, ByVal settingsPathMaster As String, ByVal settingsPath As String, ByVal IsTerminalServer As Boolean) As UserSessionData
         Dim startupObj As New NxForms.StartupProcess
-        Dim userSession As New NxForms.UserSession
+        Dim userSession As NxForms.UserSession
 
         userSession = AppUserdataToVb6Data(appUserData, settingsPathMaster, settingsPath, IsTerminalServer)
         startupObj.StartForNxAndSql2(pSvrCode, userSession)
@@ -181,7 +180,7 @@ Partial Public Class Controller
 
     Public Function LogonInitialiseSqlDirect(ByVal pParentForm As Form, ByVal pSvrCode As String, sqlEngine As SqlEngine, ByVal appUserData As UserSessionData, ByVal settingsPathMaster As String, ByVal settingsPath As String) As UserSessionData
         Dim startupObj As New NxForms.StartupProcess
-        Dim userSession As New NxForms.UserSession
+        Dim userSession As NxForms.UserSession
 
         userSession = AppUserdataToVb6Data(appUserData, settingsPathMaster, settingsPath, False)
         startupObj.StartForNxAndSql2(pSvrCode, userSession)
@@ -533,7 +532,7 @@ Partial Public Class Controller
     ''' Creates a dataset based on the config string, populates it with the data passed in and returns the rawData object
     ''' </summary>
     Public Function BuildDatasetRawData(configString As String, data As List(Of Object)) As Object
-        Dim resultSet As New DeltaDB8.DataSet
+        Dim resultSet As DeltaDB8.DataSet
         resultSet = BuildDataset(configString, data)
         Return resultSet.RawData
     End Function
