@@ -19,10 +19,6 @@ namespace WelraRix.RFIDCheckin
     /// </summary>
     public sealed class RFIDControllerGoToTags
     {
-        /// <summary>
-        /// This eager field is never returned. Instance comes from the lazy field below.
-        /// </summary>
-        private static readonly RFIDControllerGoToTags instance = new RFIDControllerGoToTags();
         private static readonly Lazy<RFIDControllerGoToTags> lazy = new Lazy<RFIDControllerGoToTags>(() => new RFIDControllerGoToTags());
         public static RFIDControllerGoToTags Instance => lazy.Value;
 
