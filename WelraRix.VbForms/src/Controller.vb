@@ -114,7 +114,6 @@ Partial Public Class Controller
         userSession.oProfileID = appUserData.ProfileID
         userSession.oProfileName = appUserData.ProfileName
         userSession.oUserNumber = CInt(appUserData.UserPIN)
-        userSession.oUserCode = appUserData.UserCode
         userSession.oLogonName = appUserData.LogonName
         userSession.oSecurityLevel = 1
         userSession.oDatabaseVersion = 1
